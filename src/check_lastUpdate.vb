@@ -146,12 +146,12 @@ Module check_lastUpdate
 
             If value Is Nothing Then ExitToNagios(UNKNOWN, "LastUpdate key not found. Please check Path.")
 
-            Dim currentTimestamp As Long = GetTimestamp(Now)
-            ' The registry value is read as seconds added to the date's timestamp. Example: date
-            ' 01.01.1970 and value 1000000 give 1000000; if now is 1090000, timeDiff is 90000 /
-            ' 3600 - 2 = 23 hours, which is OK under the default warning of 24.
+            Dim currentTimestamp As Long = GetTimestamp(DateTime.UtcNow)
+            ' The registry value is read as seconds added to the date's timestamp, both in UTC like
+            ' now. Example: date 01.01.1970 and value 1000000 give 1000000; if now is 1082800,
+            ' timeDiff is 82800 / 3600 = 23 hours, which is OK under the default warning of 24.
             Dim lastUpdate As Long = GetTimestamp(lastUpdateDate) + CLng(value)
-            Dim timeDiff As Double = ((currentTimestamp) - (GetTimestamp(lastUpdateDate) + CLng(value))) / 3600 - 2
+            Dim timeDiff As Double = ((currentTimestamp) - (GetTimestamp(lastUpdateDate) + CLng(value))) / 3600
 
             ' Strict comparisons: exactly 48 hours is still WARNING. CRITICAL is checked first.
             If timeDiff > crit Then

@@ -23,10 +23,9 @@ Public Class CheckLastUpdateTests
         End Using
     End Sub
 
-    ' The seconds after the given date that the program reads as the given hours ago: it takes
-    ' 2 h off the difference to now.
+    ' The seconds after the given date, counted in UTC, that the program reads as the given hours ago.
     Private Shared Function SecondsFor(hoursAgo As Double, Optional since As Date = #1/1/1970#) As Integer
-        Return CInt((Date.Now - since).TotalSeconds - (hoursAgo + 2) * 3600)
+        Return CInt((Date.UtcNow - since).TotalSeconds - hoursAgo * 3600)
     End Function
 
     Private Shared Function Run(ByRef output As String, ParamArray args() As String) As Integer
@@ -36,6 +35,8 @@ Public Class CheckLastUpdateTests
         psi.RedirectStandardOutput = True
         ' The program parses date= in the current culture, as on the German systems it names.
         psi.EnvironmentVariables("LANG") = "de_DE.UTF-8"
+        ' A zone whose offset from UTC is neither 0 nor 2 hours, so the age can't depend on either.
+        psi.EnvironmentVariables("TZ") = "America/New_York"
         Using p = Process.Start(psi)
             output = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
