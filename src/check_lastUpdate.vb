@@ -151,7 +151,7 @@ Module check_lastUpdate
             ' now. Example: date 01.01.1970 and value 1000000 give 1000000; if now is 1082800,
             ' timeDiff is 82800 / 3600 = 23 hours, which is OK under the default warning of 24.
             Dim lastUpdate As Long = GetTimestamp(lastUpdateDate) + CLng(value)
-            Dim timeDiff As Double = ((currentTimestamp) - (GetTimestamp(lastUpdateDate) + CLng(value))) / 3600
+            Dim timeDiff As Double = (currentTimestamp - lastUpdate) / 3600
 
             ' Strict comparisons: exactly 48 hours is still WARNING. CRITICAL is checked first.
             If timeDiff > crit Then
