@@ -235,16 +235,16 @@ Module check_lastUpdate
     Sub ExitToNagios(ByVal returnCode As Integer, ByVal message As String)
         timer.Enabled = False
 
-        If returnCode = 0 Then
+        If returnCode = OK Then
             Console.WriteLine("LastUpdate OK: " + message & vbNewLine)
 
-        ElseIf returnCode = 1 Then
+        ElseIf returnCode = WARNING Then
             Console.WriteLine("LastUpdate WARNING: " & message & vbNewLine)
 
-        ElseIf returnCode = 2 Then
+        ElseIf returnCode = CRITICAL Then
             Console.WriteLine("LastUpdate CRITICAL: " + message & vbNewLine)
 
-        ElseIf returnCode = 3 Then
+        ElseIf returnCode = UNKNOWN Then
             ' UNKNOWN prints no prefix; a Nothing message gives a blank line.
             Console.WriteLine(message & vbNewLine)
         End If
